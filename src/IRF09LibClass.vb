@@ -1017,14 +1017,14 @@ recallUpload:
                 ' byte 8 is the input.
                 presuffix = text.Substring(0, 12)
                 tmp = ""
-                hi = Convert.ToByte("&H" & text.Substring(12, 2))
-                lo = Convert.ToByte("&H" & text.Substring(14, 2))
+                hi = CByte("&H" & text.Substring(12, 2))
+                lo = CByte("&H" & text.Substring(14, 2))
                 AD = hi * 256 + lo
                 ' Each A/D count is 0.0029296 V. For example, hi 04 and lo 00 make 1024 counts,
                 ' which gives "3.00".
                 Volt = String.Format("{0:f2}", AD * 0.0029296)
                 strInput = text.Substring(16, 2)
-                curInput = Convert.ToByte("&H" & strInput)
+                curInput = CByte("&H" & strInput)
                 Inputs = translateInput(curInput)
 
                 result = presuffix & Inputs & "V" & Volt
@@ -1041,20 +1041,20 @@ recallUpload:
 
                 strInputs = ""
                 presuffix = text.Substring(0, 12)
-                hi = Convert.ToByte("&H" & text.Substring(12, 2))
-                lo = Convert.ToByte("&H" & text.Substring(14, 2))
+                hi = CByte("&H" & text.Substring(12, 2))
+                lo = CByte("&H" & text.Substring(14, 2))
                 AD = hi * 256 + lo
                 Volt = String.Format("{0:f2}", AD * 0.0029296)
 
                 ReDim arry(7)
-                arry(0) = Convert.ToByte("&H" & text.Substring(16, 2))
-                arry(1) = Convert.ToByte("&H" & text.Substring(18, 2))
-                arry(2) = Convert.ToByte("&H" & text.Substring(20, 2))
-                arry(3) = Convert.ToByte("&H" & text.Substring(22, 2))
-                arry(4) = Convert.ToByte("&H" & text.Substring(24, 2))
-                arry(5) = Convert.ToByte("&H" & text.Substring(26, 2))
-                arry(6) = Convert.ToByte("&H" & text.Substring(28, 2))
-                arry(7) = Convert.ToByte("&H" & text.Substring(30, 2))
+                arry(0) = CByte("&H" & text.Substring(16, 2))
+                arry(1) = CByte("&H" & text.Substring(18, 2))
+                arry(2) = CByte("&H" & text.Substring(20, 2))
+                arry(3) = CByte("&H" & text.Substring(22, 2))
+                arry(4) = CByte("&H" & text.Substring(24, 2))
+                arry(5) = CByte("&H" & text.Substring(26, 2))
+                arry(6) = CByte("&H" & text.Substring(28, 2))
+                arry(7) = CByte("&H" & text.Substring(30, 2))
 
                 ' Stops at the first FA byte, so fewer than eight characters can result.
                 strInputs = translateInputArray(arry)

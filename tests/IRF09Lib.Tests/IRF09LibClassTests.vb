@@ -113,4 +113,17 @@ Public Class IRF09LibClassTests
             Assert.Equal("20400", station.NextEvent())
         End Using
     End Sub
+
+    <Fact>
+    Public Sub HandsetInputsAreTranslated()
+        Using station As New Station
+            station.Receive(4)
+            station.Send("66 0A 32 01 02 03 04 00 04 00 05")
+            station.NextEvent()
+            Assert.Equal("4010010203045V3.00", station.NextEvent())
+            station.Send("66 12 31 01 02 03 04 00 04 00 00 01 02 0A 05 FA 00 00 00")
+            station.NextEvent()
+            Assert.Equal("40300102030412.5V3.00", station.NextEvent())
+        End Using
+    End Sub
 End Class
