@@ -40,11 +40,10 @@ Public Class IRF09LibClassTests
             Assert.Equal("AA0CB1102030405060708090A0A7", station.NextEvent())
             Assert.Equal("AA02B31B", station.NextEvent())
 
-            played = Task.Factory.StartNew(Function()
-                                               station.Receive(4)
-                                               station.Send(challenge & " 00", False)
-                                               Return ""
-                                           End Function, TaskCreationOptions.LongRunning)
+            Task.Factory.StartNew(Sub()
+                                      station.Receive(4)
+                                      station.Send(challenge & " 00", False)
+                                  End Sub, TaskCreationOptions.LongRunning)
             Thread.Sleep(100)
             Assert.Equal("InD1 CS Error", station.Device.activate())
         End Using
