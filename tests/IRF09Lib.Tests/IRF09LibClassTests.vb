@@ -4,7 +4,7 @@ Public Class IRF09LibClassTests
     Public Sub OpenPortAsksForHostInfoAndClosePortCloses()
         Using station As New Station
             Assert.Equal("0", station.OpenResult)
-            Assert.Equal("AA 02 C0 68 ", station.Receive(4))
+            Assert.Equal("AA 02 C0 68 ", station.HostInfoQuery)
             Assert.Equal("0", station.Device.closePort())
         End Using
         Assert.StartsWith("/nonexistent/tty not available ", New IRF09LibClass().openPort("/nonexistent/tty"))
@@ -24,7 +24,6 @@ Public Class IRF09LibClassTests
         expected &= String.Format("{0:X2} ", checksum)
 
         Using station As New Station
-            station.Receive(4)
             ' The library polls three times 10 ms, so the station answers from a thread of its own
             ' that is already waiting.
             Dim played = Task.Factory.StartNew(Function()
@@ -52,7 +51,6 @@ Public Class IRF09LibClassTests
     <Fact>
     Public Sub HostCommandsWriteTheirFrames()
         Using station As New Station
-            station.Receive(4)
             Assert.Equal("AA 03 D0 0A 73 ", station.Device.setHostChannel("0A"))
             Assert.Equal("AA 03 D0 0A 73 ", station.Receive(5))
             Assert.Equal("AA 04 E0 01 02 4D ", station.Device.setHostBank("01", "02"))
@@ -66,7 +64,6 @@ Public Class IRF09LibClassTests
     <Fact>
     Public Sub HandsetCommandsWriteTheirFrames()
         Using station As New Station
-            station.Receive(4)
             Dim d = station.Device
             Dim sent = {d.setHandsetChannel("00", "01", "00", "02", "05"), d.setHandsetBankNum("00", "01", "00", "02"),
                         d.setHandsetSingleMode("00", "01", "00", "02", "03"), d.setHandsetMultiMode("00", "01", "00", "02", "03"),
@@ -81,7 +78,6 @@ Public Class IRF09LibClassTests
     <Fact>
     Public Sub HostInfoSetsIsActive()
         Using station As New Station
-            station.Receive(4)
             station.Send("66 14 C1 00 00 00 00 00 00 00 00 00 00 00 00 0A 01 02 00 FF 00")
             station.NextEvent()
             Assert.Equal("20100A010200Y", station.NextEvent())
@@ -97,7 +93,6 @@ Public Class IRF09LibClassTests
     <Fact>
     Public Sub RepliesAreRaisedRawAndTranslated()
         Using station As New Station
-            station.Receive(4)
             station.Send("05 66 03", False)
             Thread.Sleep(100)
             station.Send("D1 0A BE", False)
@@ -116,7 +111,6 @@ Public Class IRF09LibClassTests
     <Fact>
     Public Sub HandsetInputsAreTranslated()
         Using station As New Station
-            station.Receive(4)
             station.Send("66 0A 32 01 02 03 04 00 04 00 05")
             station.NextEvent()
             Assert.Equal("4010010203045V3.00", station.NextEvent())

@@ -9,6 +9,7 @@ Public Class Station
     Public ReadOnly Events As New BlockingCollection(Of String)
     Public ReadOnly Port As SerialPort
     Public ReadOnly OpenResult As String
+    Public ReadOnly HostInfoQuery As String
     Private ReadOnly socat As Process
 
     Public Sub New()
@@ -25,6 +26,8 @@ Public Class Station
         Port.Open()
         AddHandler Device.dataIOReceived, Sub(text) Events.Add(text)
         OpenResult = Device.openPort(libraryEnd)
+        ' openPort asks for host info at once; taking it here leaves the port clear for each test.
+        HostInfoQuery = Receive(4)
     End Sub
 
     ''' <summary>Reads count bytes from the station's end, as the library formats them.</summary>
