@@ -64,6 +64,9 @@ Public Class IRF09LibClass
                 Return sReturn
             End If
         End If
+        If MySP.IsOpen Then
+            MySP.Close()
+        End If
         With MySP
 
             .ReadBufferSize = 8192
@@ -95,10 +98,6 @@ Public Class IRF09LibClass
         End With
 
         Try
-            If MySP.IsOpen Then
-                MySP.Close()
-            End If
-
             MySP.Open()
             sReturn = "0"
         Catch ex As Exception

@@ -5,6 +5,8 @@ Public Class IRF09LibClassTests
         Using station As New Station
             Assert.Equal("0", station.OpenResult)
             Assert.Equal("AA 02 C0 68 ", station.HostInfoQuery)
+            Assert.Equal("0", station.Device.openPort(station.LibraryEnd))
+            Assert.Equal("AA 02 C0 68 ", station.Receive(4))
             Assert.Equal("0", station.Device.closePort())
         End Using
         Assert.StartsWith("/nonexistent/tty not available ", New IRF09LibClass().openPort("/nonexistent/tty"))

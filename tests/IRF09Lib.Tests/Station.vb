@@ -10,22 +10,23 @@ Public Class Station
     Public ReadOnly Port As SerialPort
     Public ReadOnly OpenResult As String
     Public ReadOnly HostInfoQuery As String
+    Public ReadOnly LibraryEnd As String
     Private ReadOnly socat As Process
 
     Public Sub New()
         Dim folder = Directory.CreateTempSubdirectory().FullName
-        Dim libraryEnd = Path.Combine(folder, "irf")
+        LibraryEnd = Path.Combine(folder, "irf")
         Dim stationEnd = Path.Combine(folder, "station")
-        socat = Process.Start("socat", $"pty,raw,echo=0,link={libraryEnd} pty,raw,echo=0,link={stationEnd}")
+        socat = Process.Start("socat", $"pty,raw,echo=0,link={LibraryEnd} pty,raw,echo=0,link={stationEnd}")
         Dim waited = Stopwatch.StartNew()
-        Do Until File.Exists(libraryEnd) AndAlso File.Exists(stationEnd)
+        Do Until File.Exists(LibraryEnd) AndAlso File.Exists(stationEnd)
             If waited.Elapsed.TotalSeconds > 10 Then Throw New TimeoutException("socat made no pty pair")
             Thread.Sleep(10)
         Loop
         Port = New SerialPort(stationEnd, 115200) With {.ReadTimeout = 3000}
         Port.Open()
         AddHandler Device.dataIOReceived, Sub(text) Events.Add(text)
-        OpenResult = Device.openPort(libraryEnd)
+        OpenResult = Device.openPort(LibraryEnd)
         ' openPort asks for host info at once; taking it here leaves the port clear for each test.
         HostInfoQuery = Receive(4)
     End Sub
