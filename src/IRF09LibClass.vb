@@ -1127,6 +1127,7 @@ recallUpload:
         outValue = ""
         tmp = ""
         For Each data In inData
+            outValue = ""
             Select Case data
                 Case &H0
                     outValue = "0"

@@ -119,6 +119,9 @@ Public Class IRF09LibClassTests
             station.Send("66 12 31 01 02 03 04 00 04 00 00 01 02 0A 05 FA 00 00 00")
             station.NextEvent()
             Assert.Equal("40300102030412.5V3.00", station.NextEvent())
+            station.Send("66 12 31 01 02 03 04 00 04 00 00 01 0C 02 0A 05 FA 00 00")
+            station.NextEvent()
+            Assert.Equal("40300102030412.5V3.00", station.NextEvent())
         End Using
     End Sub
 End Class
