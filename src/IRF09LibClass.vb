@@ -229,7 +229,6 @@ recallUpload:
     ''' event.
     ''' </summary>
     Private Sub MySP_DataReceived(ByVal sender As Object, ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles MySP.DataReceived
-        Dim cByteNumber As Int32 = MySP.BytesToRead
         Dim bData(MySP.BytesToRead - 1) As Byte
         Dim aCmdData As Byte()
         Dim i As Int32
@@ -995,7 +994,6 @@ recallUpload:
     ''' else is returned as hex text without spaces. The text must hold at least two bytes.
     ''' </summary>
     Private Function sortFuctionResult(ByVal text As String) As String
-        Dim tmp As String
         Dim result As String
         text = text.Replace(" ", "")
         result = text
@@ -1015,7 +1013,6 @@ recallUpload:
                 ' The first six bytes are kept as they are. Bytes 6 and 7 form the A/D reading and
                 ' byte 8 is the input.
                 presuffix = text.Substring(0, 12)
-                tmp = ""
                 hi = CByte("&H" & text.Substring(12, 2))
                 lo = CByte("&H" & text.Substring(14, 2))
                 AD = hi * 256 + lo
