@@ -364,7 +364,6 @@ recallUpload:
         Dim r = X7 Xor X8
         result = data Xor r
         result = result * pointer
-        result = result * 1
         result = result + 4
         r = result Mod 255
         Return r
