@@ -60,7 +60,7 @@ Public Class IRF09LibClass
         'open serial port
         If isInit = False Then
             sReturn = init()
-            If sReturn IsNot "0" Then
+            If sReturn <> "0" Then
                 Return sReturn
             End If
         End If
