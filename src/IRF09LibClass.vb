@@ -117,10 +117,10 @@ Public Class IRF09LibClass
         Dim cData As Byte()
         Dim rData As Byte()
         Dim i As Int16
-        Dim c4 As Int32
+        Dim tries As Int32
         Dim sReturn As String
 
-        c4 = 0
+        tries = 0
         Dim rL As Int32 = 14
         ReDim cData(3)
         cData(0) = 170
@@ -137,8 +137,8 @@ Public Class IRF09LibClass
 ' Up to three checks, 10 ms apart. The reply must be exactly 14 bytes, and any other count is a
 ' failed try.
 recall1:
-            c4 = c4 + 1
-            If c4 > 3 Then
+            tries = tries + 1
+            If tries > 3 Then
 
                 AddHandler MySP.DataReceived, AddressOf MySP_DataReceived
                 sReturn = "AddHandler MySP.DataReceived, AddressOf MySP_DataReceived"
@@ -189,10 +189,10 @@ upload:
 
             MySP.Write(cData, 0, cData.Length)
 
-            c4 = 0
+            tries = 0
 recallUpload:
-            c4 = c4 + 1
-            If c4 > 3 Then
+            tries = tries + 1
+            If tries > 3 Then
                 AddHandler MySP.DataReceived, AddressOf MySP_DataReceived
                 sReturn = "aa"
 
