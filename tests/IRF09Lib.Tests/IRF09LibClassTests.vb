@@ -15,15 +15,9 @@ Public Class IRF09LibClassTests
     <Fact>
     Public Sub ActivateAnswersTheChallenge()
         Dim challenge = "AA 0C B1 10 20 30 40 50 60 70 80 90 A0"
-        Dim bytes = challenge.Split(" "c).Select(Function(b) Convert.ToInt32(b, 16)).ToArray()
-        Dim expected = "AA 0C B2 "
-        Dim checksum = &HAA Xor &HC Xor &HB2
-        For position = 1 To 10
-            Dim encoded = ((bytes(position + 2) Xor bytes(9) Xor bytes(10)) * position + 4) Mod 255
-            expected &= String.Format("{0:X2} ", encoded)
-            checksum = checksum Xor encoded
-        Next
-        expected &= String.Format("{0:X2} ", checksum)
+        ' Byte n of the response is ((challenge byte n Xor 70 Xor 80) * (n - 2) + 4) Mod 255 for n
+        ' from 3 to 12, keyed by challenge bytes 9 and 10, then the checksum.
+        Dim expected = "AA 0C B2 E4 A5 46 C6 27 67 87 87 67 27 D5 "
 
         Using station As New Station
             ' The library polls three times 10 ms, so the station answers from a thread of its own

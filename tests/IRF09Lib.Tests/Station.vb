@@ -1,13 +1,13 @@
 ''' <summary>
 ''' One socat pty pair per test: the library opens one end, and the test plays the base station on
-''' the other end with a plain SerialPort. dataIOReceived texts are queued in Events.
+''' the other end with a plain SerialPort. dataIOReceived texts are queued for NextEvent.
 ''' </summary>
 Public Class Station
     Implements IDisposable
 
     Public ReadOnly Device As New IRF09LibClass
-    Public ReadOnly Events As New BlockingCollection(Of String)
-    Public ReadOnly Port As SerialPort
+    Private ReadOnly Events As New BlockingCollection(Of String)
+    Private ReadOnly Port As SerialPort
     Public ReadOnly OpenResult As String
     Public ReadOnly HostInfoQuery As String
     Public ReadOnly LibraryEnd As String
