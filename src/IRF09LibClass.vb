@@ -1120,7 +1120,6 @@ recallUpload:
         Dim outValue As String
         Dim tmp As String
         Dim data As Byte
-        outValue = ""
         tmp = ""
         For Each data In inData
             outValue = ""
